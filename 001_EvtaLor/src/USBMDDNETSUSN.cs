@@ -252,12 +252,10 @@ namespace EvtaLor
          }
 
          // A zero entry means this port has no stored ID yet, so it can claim DevID. It can do so
-         // only if no lower-numbered port already holds the same ID.
+         // only if no port already holds the same ID.
          if (DevIDList[HIdx - 1] == 0)
          {
-            // Only ports below HIdx are checked. A duplicate stored at a higher port is not
-            // detected.
-            for (i = 0; i < HIdx; i++)
+            for (i = 0; i < 4; i++)
             {
                if (DevID == DevIDList[i])
                {
@@ -1163,14 +1161,20 @@ namespace EvtaLor
                // read the file we just created
                xmlStr = System.IO.File.ReadAllText("C:\\RENLAVIO\\USBMDDNETCONFIG.xml");
 
-               // get the access control settings for this document
-                System.Security.AccessControl.FileSecurity addControl = System.IO.File.GetAccessControl("C:\\RENLAVIO\\USBMDDNETCONFIG.xml");
-               
-               // grant everyone read/write (modify) permissions for access security
-               addControl.AddAccessRule(new System.Security.AccessControl.FileSystemAccessRule("Everyone", System.Security.AccessControl.FileSystemRights.Modify, System.Security.AccessControl.AccessControlType.Allow));
-               
-               // change the configuration file with the new access permission
-               System.IO.File.SetAccessControl("C:\\RENLAVIO\\USBMDDNETCONFIG.xml", addControl);
+               try
+               {
+                  // get the access control settings for this document
+                  System.Security.AccessControl.FileSecurity addControl = System.IO.File.GetAccessControl("C:\\RENLAVIO\\USBMDDNETCONFIG.xml");
+
+                  // grant everyone read/write (modify) permissions for access security
+                  addControl.AddAccessRule(new System.Security.AccessControl.FileSystemAccessRule("Everyone", System.Security.AccessControl.FileSystemRights.Modify, System.Security.AccessControl.AccessControlType.Allow));
+
+                  // change the configuration file with the new access permission
+                  System.IO.File.SetAccessControl("C:\\RENLAVIO\\USBMDDNETCONFIG.xml", addControl);
+               }
+               catch (PlatformNotSupportedException)		// no Windows ACLs (Mono)
+               {
+               }
             }
          }
          else
