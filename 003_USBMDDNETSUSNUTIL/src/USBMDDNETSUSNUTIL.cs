@@ -184,12 +184,12 @@ namespace USBMDDNETSUSNUTIL
                     MessageBox.Show(this, str, USB_TITLE,
                     MessageBoxButtons.OK, MessageBoxIcon.Warning);
                     break;
-                case 0:        // command success
-                    break;
-                case 1:        // failure                
+                case 0:        // failure
                     str = "Open Drawer error: Device " + activeDevice + " ";
                     MessageBox.Show(this, str, USB_TITLE,
                     MessageBoxButtons.OK, MessageBoxIcon.Warning);
+                    break;
+                case 1:        // command success
                     break;
                 default:
                     break;
@@ -445,9 +445,13 @@ namespace USBMDDNETSUSNUTIL
                     cashConfig += "</APGUSB554Config>";
                     File.WriteAllText("C:\\RENLAVIO\\USBMDDNETCONFIG.xml", cashConfig);
                     cashConfig = System.IO.File.ReadAllText("C:\\RENLAVIO\\USBMDDNETCONFIG.xml");
-                    FileSecurity fileSecurity = File.GetAccessControl(fileName);
-                    fileSecurity.AddAccessRule(new FileSystemAccessRule("Everyone", FileSystemRights.FullControl, AccessControlType.Allow));
-                    File.SetAccessControl(fileName, fileSecurity);
+                    try
+                    {
+                        FileSecurity fileSecurity = File.GetAccessControl(fileName);
+                        fileSecurity.AddAccessRule(new FileSystemAccessRule("Everyone", FileSystemRights.FullControl, AccessControlType.Allow));
+                        File.SetAccessControl(fileName, fileSecurity);
+                    }
+                    catch (PlatformNotSupportedException) { }   // no Windows ACLs (Mono)
                 }
             }
             else
@@ -499,7 +503,7 @@ namespace USBMDDNETSUSNUTIL
                 //Check Delimiters
                 if (c1 == '<')
                 {
-                    if (idx1 != idx4)
+                    if (idx5 != idx4)
                     {
                         return (-2);
                     }
