@@ -6,11 +6,14 @@
  * The folder named by HIDSTUB_DRAWERS holds one file per plugged-in drawer. The file's name
  * is the drawer's ID (1-255), its content the drawer's state, "open" or "closed".
  * Reports are 3 bytes: input [0, status 1 open / 2 closed, ID]; output [0, 1, 0] opens.
+ * Handles are small blocks that are never freed: Mono closes a SafeFileHandle itself.
  */
+#include <stdint.h>
 #include <stdio.h>
 #include <stdlib.h>
 #include <string.h>
 #include <unistd.h>
+#include <sys/timerfd.h>
 
 #define PATH_FORMAT "\\\\?\\hid#vid_07c9&pid_0500#%d&0&0000#{4d1e55b2-f16f-11cf-88cb-001111000030}"
 #define INVALID_HANDLE_VALUE ((void *)-1)
@@ -121,22 +124,32 @@ void *CreateFile(const char *name, unsigned int access, unsigned int share, void
    return h;
 }
 
-int ReadFile(drawer_handle *h, unsigned char *buffer, unsigned int length, unsigned int *read, void *overlapped)
+/*
+ * The wait between two looks at the drawer is a read of a timer: the runtime's garbage collector
+ * signals restart it, while the signal that ends a background thread at exit interrupts it.
+ */
+int ReadFile(drawer_handle *h, unsigned char *buffer, unsigned int length, unsigned int *bytes_read, void *overlapped)
 {
-   int status;
+   struct itimerspec tick = { { 0, 10000000 }, { 0, 10000000 } };		/* 10 ms */
+   int timer = timerfd_create(CLOCK_MONOTONIC, 0);
+   int status, result = 0;
+   uint64_t expirations;
 
+   timerfd_settime(timer, 0, &tick, NULL);
    while (!h->cancelled && length >= 3)
    {
       status = drawer_status(h->id);
       if (status == 0) break;		/* unplugged */
       if (status > 0 && status != h->last_status && input_report(h, buffer))
       {
-         if (read != NULL) *read = 3;
-         return 1;
+         if (bytes_read != NULL) *bytes_read = 3;
+         result = 1;
+         break;
       }
-      usleep(10000);
+      if (read(timer, &expirations, sizeof expirations) < 0) break;
    }
-   return 0;
+   close(timer);
+   return result;
 }
 
 int WriteFile(drawer_handle *h, const unsigned char *buffer, unsigned int length, unsigned int *written, void *overlapped)
