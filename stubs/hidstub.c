@@ -4,7 +4,8 @@
  * It is not the Windows API: it holds only the members that the library calls.
  *
  * The folder named by HIDSTUB_DRAWERS holds one file per plugged-in drawer. The file's name
- * is the drawer's ID (1-255), its content the drawer's state, "open" or "closed".
+ * is the drawer's ID (1-255), its content the drawer's state, "open" or "closed". A file
+ * named "<ID>.other" is another HID device, not a drawer, listed in that ID's place.
  * Reports are 3 bytes: input [0, status 1 open / 2 closed, ID]; output [0, 1, 0] opens.
  * Handles are small blocks that are never freed: Mono closes a SafeFileHandle itself.
  */
@@ -16,6 +17,7 @@
 #include <sys/timerfd.h>
 
 #define PATH_FORMAT "\\\\?\\hid#vid_07c9&pid_0500#%d&0&0000#{4d1e55b2-f16f-11cf-88cb-001111000030}"
+#define OTHER_FORMAT "\\\\?\\hid#intc816&col01#%d&0&0000#{4d1e55b2-f16f-11cf-88cb-001111000030}"
 #define INVALID_HANDLE_VALUE ((void *)-1)
 
 static const unsigned char hid_guid[16] = {
@@ -45,6 +47,13 @@ static int drawer_status(int id)
    fclose(f);
    if (strncmp(state, "open", 4) == 0) return 1;
    return state[0] == 0 ? -1 : 2;
+}
+
+static int other_device(int id)
+{
+   char name[4096];
+
+   return drawer_file(id, ".other", name, sizeof name) && access(name, F_OK) == 0;
 }
 
 static int input_report(drawer_handle *h, unsigned char *report)
@@ -78,6 +87,7 @@ void *SetupDiGetClassDevs(const unsigned char *guid, const char *enumerator, voi
    for (id = 1; id <= 255; id++)		/* ascending ID order */
    {
       if (drawer_status(id) != 0) list->ids[list->count++] = id;
+      else if (other_device(id)) list->ids[list->count++] = -id;
    }
    return list;
 }
@@ -86,7 +96,7 @@ int SetupDiEnumDeviceInterfaces(device_list *list, void *info, const unsigned ch
 {
    if (index >= (unsigned int)list->count) return 0;
    memcpy(data->guid, guid, sizeof data->guid);
-   data->reserved = (void *)(size_t)list->ids[index];
+   data->reserved = (void *)(intptr_t)list->ids[index];
    return 1;
 }
 
@@ -94,7 +104,9 @@ int SetupDiGetDeviceInterfaceDetail(device_list *list, interface_data *data, uns
                                     unsigned int *required, void *info)
 {
    char path[128];
-   unsigned int needed = 4 + (unsigned int)snprintf(path, sizeof path, PATH_FORMAT, (int)(size_t)data->reserved) + 1;
+   int id = (int)(intptr_t)data->reserved;
+   unsigned int needed = 4 + (unsigned int)(id > 0 ? snprintf(path, sizeof path, PATH_FORMAT, id)
+                                                   : snprintf(path, sizeof path, OTHER_FORMAT, -id)) + 1;
 
    if (required != NULL) *required = needed;
    if (detail == NULL || size < needed) return 0;

@@ -147,6 +147,8 @@ namespace EvtaLor
                j = 0;
                varStr = "";
                tmpStr = "";
+               VID_Found = 0;
+               PID_Found = 0;
 
                // after the first '#' the VID_ and PID_ fields follow,
                // each one terminated by a character '&'
@@ -236,6 +238,10 @@ namespace EvtaLor
          }	// end of try
          catch (Exception)
          {
+            if (hidHandle != null)
+            {
+               hidHandle.Close();
+            }
             throw;
          }
 
@@ -359,10 +365,10 @@ namespace EvtaLor
                      }
                      else
                      {
-                        // The path is already claimed and this port has a path of its own. The
-                        // port's reader is rebuilt on the current candidate without any ID check,
-                        // and the method returns at once.
-                        if (sHIDPathName[0] != "")
+                        // The path is already claimed. When this port holds it, the port's reader
+                        // is rebuilt on it and the method returns at once; a path held by another
+                        // port is passed over.
+                        if (sHIDPathName[0] == pName)
                         {
                            // close this device
                            if (hidReader1 != null)
@@ -430,7 +436,7 @@ namespace EvtaLor
                      }
                      else
                      {
-                        if (sHIDPathName[1] != "")
+                        if (sHIDPathName[1] == pName)
                         {
                            // close this device
                            if (hidReader2 != null)
@@ -498,7 +504,7 @@ namespace EvtaLor
                      }
                      else
                      {
-                        if (sHIDPathName[2] != "")
+                        if (sHIDPathName[2] == pName)
                         {
                            // close this device
                            if (hidReader3 != null)
@@ -566,7 +572,7 @@ namespace EvtaLor
                      }
                      else
                      {
-                        if (sHIDPathName[3] != "")
+                        if (sHIDPathName[3] == pName)
                         {
                            // close this device
                            if (hidReader4 != null)

@@ -31,6 +31,9 @@ namespace EvtaLor.Tests
 
       public void Plug(int id, string state = "closed") => File.WriteAllText(Path.Combine(Folder, id.ToString()), state + "\n");
 
+      /// <summary>Another HID device, not a drawer, listed in the ID's place.</summary>
+      public void PlugOther(int id) => File.WriteAllText(Path.Combine(Folder, id + ".other"), "");
+
       public void Unplug(int id) => File.Delete(Path.Combine(Folder, id.ToString()));
 
       public string State(int id) => File.ReadAllText(Path.Combine(Folder, id.ToString())).Trim();

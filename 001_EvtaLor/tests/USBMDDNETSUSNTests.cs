@@ -42,9 +42,23 @@ namespace EvtaLor.Tests
 
          drawers.Plug(9);
          Assert.Equal(1, cashDrawer.OpenDevice(1));
+         Assert.Equal(1, cashDrawer.OpenDevice(2));
+         Assert.Equal(1, cashDrawer.OpenDevice(1));		// drawer 5, listed first, is port 2's now
          Assert.Equal(1, cashDrawer.OpenDrawer(1));
          Assert.Equal("open", drawers.State(9));
          Assert.Equal("closed", drawers.State(5));
+      }
+
+      [Fact]
+      public void L1_OpenDevice_FindsTheDrawersAmongOtherHidDevices()
+      {
+         drawers.Plug(5);
+         for (int id = 6; id <= 8; id++) drawers.PlugOther(id);
+         drawers.Plug(9);
+
+         Assert.Equal(1, cashDrawer.OpenDevice(1));
+         Assert.Equal(1, cashDrawer.OpenDevice(2));
+         Assert.Equal(Drawers.Bindings("<HIDID UPort=\"USB1\" ID=\"5\"/><HIDID UPort=\"USB2\" ID=\"9\"/>"), drawers.Config);
       }
 
       [Fact]
