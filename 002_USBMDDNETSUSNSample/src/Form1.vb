@@ -106,6 +106,9 @@ Public Class Form1
 
 			If status = 1 Then
 				TextBox1.Text = "Open"
+			ElseIf status = -1 Then
+				message = "Communication Failure - No Hardware: 554 USB Device USB" + activeIndex.ToString + ". "
+				MessageBox.Show(message, "Contoso USBMDDNETSUSN Sample", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
 			Else
 				TextBox1.Text = "Closed"
 			End If

@@ -108,18 +108,16 @@ namespace USBMDDNETSUSNUTIL
                 return;
             }
             mCashDrawer.CloseDevice(activeIndex);
-            activeIndex = 0;
+            activeIndex = oldActiveIndex;
             LoadConfigurationHIDList();
             UpdateDeviceList();
             last_device_index = DeviceListBox.Items.Count;
             int new_index = avail_device_index - 1;
 
             if (new_index > last_device_index - 1)
-                activeIndex = last_device_index - 1;
-            else
-                activeIndex = new_index;
+                new_index = last_device_index - 1;
 
-            DeviceListBox.SelectedIndex = activeIndex;
+            DeviceListBox.SelectedIndex = new_index;
             RemoveButton.Enabled = true;
         }
         private void RemoveButton_Click(object sender, EventArgs e)
@@ -228,6 +226,11 @@ namespace USBMDDNETSUSNUTIL
                 if (Status == 1)
                 {
                     DrawerStatusTextBox.Text = OPEN;
+                }
+                else if (Status == -1)
+                {
+                    MessageBox.Show(this, "Communication Failure - No Hardware: Device " + activeDevice + " ", USB_TITLE,
+                    MessageBoxButtons.OK, MessageBoxIcon.Warning);
                 }
                 else
                 {
