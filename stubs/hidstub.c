@@ -105,8 +105,7 @@ int SetupDiGetDeviceInterfaceDetail(device_list *list, interface_data *data, uns
 {
    char path[128];
    int id = (int)(intptr_t)data->reserved;
-   unsigned int needed = 4 + (unsigned int)(id > 0 ? snprintf(path, sizeof path, PATH_FORMAT, id)
-                                                   : snprintf(path, sizeof path, OTHER_FORMAT, -id)) + 1;
+   unsigned int needed = 4 + (unsigned int)snprintf(path, sizeof path, id > 0 ? PATH_FORMAT : OTHER_FORMAT, abs(id)) + 1;
 
    if (required != NULL) *required = needed;
    if (detail == NULL || size < needed) return 0;
