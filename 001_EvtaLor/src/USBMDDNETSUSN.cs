@@ -95,14 +95,14 @@ namespace EvtaLor
          char c;
          int strEnd;
 
-         String varStr, tmpStr;
-         String wstr, subStr, pidStr;
+         String vidField, pidField;
+         String devicePath, vidPrefix, pidPrefix;
          int VID_Found;
          int PID_Found;
 
-         varStr = "";
-         wstr = "";
-         tmpStr = "";
+         vidField = "";
+         devicePath = "";
+         pidField = "";
 
          try
          {
@@ -139,22 +139,22 @@ namespace EvtaLor
             {
                // declare a local variable string, and assign to it the total
                // device instance name in the list at index MemberIndex (a zero-based index)
-               wstr = devicePathName[i];
+               devicePath = devicePathName[i];
 
                // The enumeration fills devicePathName from the start, so the first null marks the
                // end of the list.
-               if (wstr == null) break;
+               if (devicePath == null) break;
                j = 0;
-               varStr = "";
-               tmpStr = "";
+               vidField = "";
+               pidField = "";
                VID_Found = 0;
                PID_Found = 0;
 
                // after the first '#' the VID_ and PID_ fields follow,
                // each one terminated by a character '&'
-               while (j < wstr.Length)
+               while (j < devicePath.Length)
                {
-                  c = wstr[j];
+                  c = devicePath[j];
                   j++;
                   if (c == '#')
                   {
@@ -163,7 +163,7 @@ namespace EvtaLor
                      // past the end of the string and throws IndexOutOfRange.
                      while (bFound == false)
                      {
-                        c = wstr[j];
+                        c = devicePath[j];
                         j++;
                         if (c == '&')
                         {
@@ -171,13 +171,13 @@ namespace EvtaLor
                         }
                         else
                         {
-                           varStr = varStr + c;
+                           vidField = vidField + c;
                         }
                      }
                      bFound = false;
                      while (bFound == false)
                      {
-                        c = wstr[j];
+                        c = devicePath[j];
                         j++;
                         if (c == '&')
                         {
@@ -185,7 +185,7 @@ namespace EvtaLor
                         }
                         else
                         {
-                           tmpStr = tmpStr + c;
+                           pidField = pidField + c;
                         }
                      }
                      break;
@@ -195,16 +195,16 @@ namespace EvtaLor
                // Only the first four characters of each field are checked, so a field shorter than
                // four characters throws here. When no '#' was seen, both strings are empty and
                // Substring throws as well.
-               subStr = varStr.Substring(0, 4);
-               pidStr = tmpStr.Substring(0, 4);
-               if (subStr == "vid_")
+               vidPrefix = vidField.Substring(0, 4);
+               pidPrefix = pidField.Substring(0, 4);
+               if (vidPrefix == "vid_")
                {
-                  if (pidStr == "pid_")
+                  if (pidPrefix == "pid_")
                   {
                      // The fields are read as hex. For example, "vid_07c9" gives 0x07c9, which
                      // equals RENLAVIO_VID.
-                     VID_Found = int.Parse(varStr.Substring(4, 4), System.Globalization.NumberStyles.AllowHexSpecifier);
-                     PID_Found = int.Parse(tmpStr.Substring(4, 4), System.Globalization.NumberStyles.AllowHexSpecifier);
+                     VID_Found = int.Parse(vidField.Substring(4, 4), System.Globalization.NumberStyles.AllowHexSpecifier);
+                     PID_Found = int.Parse(pidField.Substring(4, 4), System.Globalization.NumberStyles.AllowHexSpecifier);
                   }
                }
 
@@ -217,7 +217,7 @@ namespace EvtaLor
                   GotRENLAVIODevice = true;
                   if (RENLAVIO_index < 4)
                   {
-                     // MemberIndex advances in step with i, so this is the same entry as wstr.
+                     // MemberIndex advances in step with i, so this is the same entry as devicePath.
                      // Devices past the fourth match still set GotRENLAVIODevice but get no slot.
                      APGdevicePathName[RENLAVIO_index] = devicePathName[MemberIndex];
                      RENLAVIO_index++;
@@ -1214,7 +1214,7 @@ namespace EvtaLor
          int gotStartTagBracket, gotEndTagBracket, key;
          int gotEscape;
          int Start_Tag, Start_Tag_Fnd;
-         int count, flag;
+         int count, gotVersion;
 
          int tagFld, strEnd;
 
@@ -1247,14 +1247,14 @@ namespace EvtaLor
 
          count = 0;
 
-         flag = 0;
+         gotVersion = 0;
          k = 0;
          n = 0;
          m = 0;
          strEnd = xmlStr.Length;
          while (count < strEnd)
          {
-            key = (int)xmlStr[count];
+            key = xmlStr[count];
 
             if (key == '<')
             {
@@ -1321,7 +1321,7 @@ namespace EvtaLor
 
                // The first complete tag must be the root declaration. Every later tag is either
                // the root's closing tag or a HIDID element.
-               if (flag == 0)
+               if (gotVersion == 0)
                {
                   varData = "";
 
@@ -1336,7 +1336,7 @@ namespace EvtaLor
 
                   if (varData.Equals("APGUSB554Config Version=\"1.0\""))
                   {
-                     flag = 1;
+                     gotVersion = 1;
                   }
                   else
                   {
@@ -1501,7 +1501,7 @@ namespace EvtaLor
          // file ends up holding only xmlStr.
          fs.Close();                         // clean up, because we'll open it again below
 
-         System.IO.File.WriteAllText("C:\\RENLAVIO\\USBMDDNETCONFIG.xml", xmlStr);
+         System.IO.File.WriteAllText(pName, xmlStr);
       }	// end of SaveXMLHIDIDConfiguration
 
 
