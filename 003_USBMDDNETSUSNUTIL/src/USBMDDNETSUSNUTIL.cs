@@ -11,10 +11,10 @@ namespace USBMDDNETSUSNUTIL
     {
         // DRAW INTERFACE DECLARATION
         USBMDDNETSUSN mCashDrawer = new USBMDDNETSUSN();
-        byte[] DevIDList = new byte[4];
-        String[] sDevIDField = new String[4];
-        String[] sHIDIDValue = new String[4];
-        int[] HIDIDList = new int[4];
+        byte[] DevIDList = new byte[NOD];
+        String[] sDevIDField = new String[NOD];
+        String[] sHIDIDValue = new String[NOD];
+        int[] HIDIDList = new int[NOD];
         int activeIndex;
         String activeDevice = "";
 
@@ -130,15 +130,13 @@ namespace USBMDDNETSUSNUTIL
             DialogResult result;
             string str;
             string str1;
-            string devTemp;
             string o_msg;
 
             int deviceIndex = DeviceListBox.SelectedIndex;
             if (deviceIndex >= 0 && deviceIndex < NOD)
             {
                 str = DeviceListBox.SelectedItem.ToString();
-                devTemp = str.Substring(0, 4);
-                str1 = devTemp.Substring(0, 4);
+                str1 = str.Substring(0, 4);
                 activeIndex = int.Parse(str1.Substring(3, 1));
                 o_msg = "Are you sure you want to remove device " + str1 + "?";
                 result = MessageBox.Show(this, o_msg, USB_TITLE,
@@ -303,8 +301,7 @@ namespace USBMDDNETSUSNUTIL
             if (deviceIndex >= 0 && deviceIndex < NOD)
             {
                 String str = DeviceListBox.SelectedItem.ToString();
-                String devTemp = str.Substring(0, 4);
-                activeDevice = devTemp.Substring(0, 4);
+                activeDevice = str.Substring(0, 4);
                 activeIndex = int.Parse(activeDevice.Substring(3, 1));
 
                 int iResult = mCashDrawer.OpenDevice(activeIndex);
@@ -336,7 +333,7 @@ namespace USBMDDNETSUSNUTIL
         private void UpdateDeviceList()
         {
             DeviceListBox.Items.Clear();
-            string hexValue;
+            string idText;
             string displayString;
             int id;
             for (int j = 0; j < NOD; j++)
@@ -344,8 +341,8 @@ namespace USBMDDNETSUSNUTIL
                 if (sDevIDField[j] != "")
                 {
                     id = int.Parse(sHIDIDValue[j]);
-                    hexValue = id.ToString("000");
-                    displayString = sDevIDField[j] + "\t\t" + hexValue;
+                    idText = id.ToString("000");
+                    displayString = sDevIDField[j] + "\t\t" + idText;
                     DeviceListBox.Items.Add(displayString);
                 }
             }
@@ -446,8 +443,8 @@ namespace USBMDDNETSUSNUTIL
                     using (FileStream fs = File.Create(fileName)) { fs.Close(); }
                     cashConfig += "<APGUSB554Config Version=\"1.0\">";
                     cashConfig += "</APGUSB554Config>";
-                    File.WriteAllText("C:\\RENLAVIO\\USBMDDNETCONFIG.xml", cashConfig);
-                    cashConfig = System.IO.File.ReadAllText("C:\\RENLAVIO\\USBMDDNETCONFIG.xml");
+                    File.WriteAllText(fileName, cashConfig);
+                    cashConfig = System.IO.File.ReadAllText(fileName);
                     try
                     {
                         FileSecurity fileSecurity = File.GetAccessControl(fileName);
@@ -459,7 +456,7 @@ namespace USBMDDNETSUSNUTIL
             }
             else
             {
-                cashConfig = System.IO.File.ReadAllText("C:\\RENLAVIO\\USBMDDNETCONFIG.xml");
+                cashConfig = System.IO.File.ReadAllText(fileName);
             }
             Result = ParseXML(ref cashConfig);
             if (Result < 1)
@@ -478,17 +475,17 @@ namespace USBMDDNETSUSNUTIL
             Char[] lineBuffer = new Char[MAX_BUFFER];
             Char[] sectionBuffer = new Char[MAX_BUFFER];
 
-            int idx = 0;
-            int idx2 = 0;
+            int xmlPos = 0;
+            int linePos = 0;
             int i = 0;
             int j = 0;
-            int k, sectStrLen, delimiterUsed = 0;
+            int k, sectStrLen, lineLength = 0;
 
-            int idx1 = 0;
-            int idx3 = 0;
-            int idx4 = 0;
-            int idx5 = 0;
-            int idx7 = 0;
+            int inTag = 0;
+            int sectionPos = 0;
+            int openCount = 0;
+            int closeCount = 0;
+            int gotVersion = 0;
             int closeFlag = 0;
             int quoteCount = 0;
 
@@ -500,60 +497,60 @@ namespace USBMDDNETSUSNUTIL
 
             int xmlStrLen = xmlStr.Length;
 
-            while (idx < xmlStrLen)
+            while (xmlPos < xmlStrLen)
             {
-                Char c1 = xmlStr[idx];  // read next character
+                Char c1 = xmlStr[xmlPos];  // read next character
                 //Check Delimiters
                 if (c1 == '<')
                 {
-                    if (idx5 != idx4)
+                    if (closeCount != openCount)
                     {
                         return (-2);
                     }
-                    idx1 = 1;
-                    idx4++;
+                    inTag = 1;
+                    openCount++;
                     //Start of data
                 }
                 if (c1 == '>')
                 {
-                    if (idx5 != (idx4 - 1))
+                    if (closeCount != (openCount - 1))
                     {
                         return (-3);
                     }
                     closeFlag = 1;
-                    idx5++;
+                    closeCount++;
                 }
-                if (idx1 != 0)
+                if (inTag != 0)
                 {
                     switch (c1)
                     {
                         case '<':
-                            idx++;
+                            xmlPos++;
                             break;
                         case '>':
-                            idx++;
+                            xmlPos++;
                             break;
                         case '/':
-                            idx++;
+                            xmlPos++;
                             break;
                         default:
-                            lineBuffer[idx2++] = c1;
-                            idx++;
+                            lineBuffer[linePos++] = c1;
+                            xmlPos++;
                             break;
                     }
                 }
                 else
                 {
-                    idx++;
+                    xmlPos++;
                 }
 
                 if (closeFlag != 0)
                 {
-                    lineBuffer[idx2] = (char)0;
-                    idx2 = 0;
-                    idx1 = 0;
+                    lineBuffer[linePos] = (char)0;
+                    linePos = 0;
+                    inTag = 0;
                     closeFlag = 0;
-                    if (idx7 == 0)
+                    if (gotVersion == 0)
                     {
                         fileData = "";
                         for (k = 0; k < MAX_BUFFER; k++)
@@ -566,7 +563,7 @@ namespace USBMDDNETSUSNUTIL
                         }
                         if (fileData.Equals(XML_VERSION1))
                         {
-                            idx7 = 1;
+                            gotVersion = 1;
                         }
                         else
                         {
@@ -575,7 +572,7 @@ namespace USBMDDNETSUSNUTIL
                     }
                     else
                     {
-                        delimiterUsed = 0;
+                        lineLength = 0;
                         fileData = "";
                         for (k = 0; k < MAX_BUFFER; k++)
                         {
@@ -585,7 +582,7 @@ namespace USBMDDNETSUSNUTIL
                             }
                             fileData += lineBuffer[k];
                         }
-                        delimiterUsed = k;
+                        lineLength = k;
                         if (!fileData.Equals("APGUSB554Config"))
                         {
                             section = "";
@@ -597,14 +594,14 @@ namespace USBMDDNETSUSNUTIL
                             {
                                 return (-4);
                             }
-                            idx2 = 5;
-                            while (idx2 < delimiterUsed)
+                            linePos = 5;
+                            while (linePos < lineLength)
                             {
-                                if (lineBuffer[idx2] == '=')
+                                if (lineBuffer[linePos] == '=')
                                 {
-                                    sectionBuffer[idx3] = (char)0;
-                                    sectStrLen = idx3;
-                                    idx3 = 0;
+                                    sectionBuffer[sectionPos] = (char)0;
+                                    sectStrLen = sectionPos;
+                                    sectionPos = 0;
                                     XMLkey = "";
                                     for (k = 0; k < sectStrLen; k++)
                                     {
@@ -613,15 +610,15 @@ namespace USBMDDNETSUSNUTIL
                                             XMLkey += sectionBuffer[k];
                                         }
                                     }
-                                    idx2++;
+                                    linePos++;
                                 }
-                                else if (lineBuffer[idx2] == '"')    // process till second double quote
+                                else if (lineBuffer[linePos] == '"')    // process till second double quote
                                 {
                                     quoteCount++;
                                     if (quoteCount == 2)      // found whole XMLKey=Data - now process data
                                     {
-                                        sectionBuffer[idx3] = (char)0;
-                                        idx3 = 0;
+                                        sectionBuffer[sectionPos] = (char)0;
+                                        sectionPos = 0;
                                         section = "";
                                         for (k = 0; k < MAX_BUFFER; k++)
                                         {
@@ -647,30 +644,30 @@ namespace USBMDDNETSUSNUTIL
                                             }
                                         }
                                         quoteCount = 0;
-                                        idx2++;
-                                        idx3 = 0;
+                                        linePos++;
+                                        sectionPos = 0;
                                         for (k = 0; k < MAX_BUFFER; k++)
                                         {
                                             sectionBuffer[k] = (char)0;
                                         }
                                     }
-                                    else if (lineBuffer[idx2] != '"')
+                                    else if (lineBuffer[linePos] != '"')
                                     {
-                                        sectionBuffer[idx3] = lineBuffer[idx2];
-                                        idx3++;
-                                        idx2++;
+                                        sectionBuffer[sectionPos] = lineBuffer[linePos];
+                                        sectionPos++;
+                                        linePos++;
                                     }
                                     else
-                                        idx2++;
+                                        linePos++;
                                 }
                                 else
                                 {
-                                    sectionBuffer[idx3] = lineBuffer[idx2];
-                                    idx3++;
-                                    idx2++;
+                                    sectionBuffer[sectionPos] = lineBuffer[linePos];
+                                    sectionPos++;
+                                    linePos++;
                                 }
                             }
-                            idx2 = 0;
+                            linePos = 0;
                             for (k = 0; k < MAX_BUFFER; k++)
                             {
                                 lineBuffer[k] = (char)0;
@@ -686,7 +683,7 @@ namespace USBMDDNETSUSNUTIL
             string fileName = "C:\\RENLAVIO\\USBMDDNETCONFIG.xml";
             System.IO.Directory.CreateDirectory("C:\\RENLAVIO");
             using (FileStream fs = File.Create(fileName)) { fs.Close(); }
-            File.WriteAllText("C:\\RENLAVIO\\USBMDDNETCONFIG.xml", xmlStr);
+            File.WriteAllText(fileName, xmlStr);
         }
         public void StatusUpdate(int index, int status)
         {
@@ -710,11 +707,11 @@ namespace USBMDDNETSUSNUTIL
                     {
                         if (status == 1)
                         {
-                            DrawerStatusTextBox.Text = "Open";
+                            DrawerStatusTextBox.Text = OPEN;
                         }
                         else
                         {
-                            DrawerStatusTextBox.Text = "Closed";
+                            DrawerStatusTextBox.Text = CLOSED;
                         }
                     }
                 }
