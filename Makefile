@@ -5,9 +5,9 @@
 NUGET_PACKAGES ?= $(HOME)/.nuget/packages
 XUNIT = $(NUGET_PACKAGES)/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe
 OUT = bin/Debug/net48
-TESTS = 001_EvtaLor/tests/$(OUT)/EvtaLor.Tests.dll \
-	002_USBMDDNETSUSNSample/tests/$(OUT)/USBMDDNETSUSNSample.Tests.dll \
-	003_USBMDDNETSUSNUTIL/tests/$(OUT)/USBMDDNETSUSNUTIL.Tests.dll
+TESTS = EvtaLor/tests/$(OUT)/EvtaLor.Tests.dll \
+	USBMDDNETSUSNSample/tests/$(OUT)/USBMDDNETSUSNSample.Tests.dll \
+	USBMDDNETSUSNUTIL/tests/$(OUT)/USBMDDNETSUSNUTIL.Tests.dll
 STUB = LD_LIBRARY_PATH=$(CURDIR)/stubs HIDSTUB_DRAWERS=$(CURDIR)/drawers
 
 .PHONY: build test utility sample
@@ -21,8 +21,8 @@ test: build
 
 utility: build
 	mkdir -p drawers
-	$(STUB) mono 003_USBMDDNETSUSNUTIL/src/$(OUT)/USBMDDNETSUSNUTIL.exe
+	$(STUB) mono USBMDDNETSUSNUTIL/src/$(OUT)/USBMDDNETSUSNUTIL.exe
 
 sample: build
 	mkdir -p drawers
-	$(STUB) mono 002_USBMDDNETSUSNSample/src/$(OUT)/USBMDDNETSUSNSample.exe
+	$(STUB) mono USBMDDNETSUSNSample/src/$(OUT)/USBMDDNETSUSNSample.exe
